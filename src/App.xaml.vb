@@ -1,0 +1,9 @@
+''' <summary>
+''' Pairs with App.xaml, whose StartupUri opens MainWindow at launch.
+''' </summary>
+Class Application
+
+    ' Application-level events, such as Startup, Exit, and DispatcherUnhandledException
+    ' can be handled in this file.
+
+End Class
