@@ -284,10 +284,6 @@ Partial Public Class MainWindow
 
         End If
 
-        myGraphic = New SnapshotWindow(passwordPelronoFileInfo, RepPelronoInfo, RepPelronoSnapshot, RepPelronoSettings, Precision, CStr(Label6.Content))
-        ' Marked done up front so the first GetNext can dispatch a capture.
-        myGraphic.isDone = True
-
         ' Converting NewLine to a Char keeps only its first character, so with CR LF breaks every
         ' line after the first still starts with a line feed.
         Dim words As String() = LblMac.Content.ToString().Split(New Char() {System.Environment.NewLine})
@@ -359,6 +355,10 @@ Partial Public Class MainWindow
         Next
 
 
+
+        myGraphic = New SnapshotWindow(passwordPelronoFileInfo, RepPelronoInfo, RepPelronoSnapshot, RepPelronoSettings, Precision, CStr(Label6.Content))
+        ' Marked done up front so the first GetNext can dispatch a capture.
+        myGraphic.isDone = True
 
         ' Auto mode starts at once, or closes at once when the licence is invalid.
         If myMode = "auto" Then
