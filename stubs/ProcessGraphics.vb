@@ -12,8 +12,6 @@ Namespace ABB.xA.ProcessGraphics
 
     Public Enum DisplayMessageType
         Information
-        Warning
-        [Error]
     End Enum
 
     Public Delegate Sub DisplayMessage(ByVal type As DisplayMessageType, ByVal messageHeader As String, ByVal messageBody As String, ByVal referenceToolEnabled As Boolean, ByVal builderEnabled As Boolean)
