@@ -81,7 +81,6 @@ Namespace ABB.xA.ProcessGraphics
         Implements IDisposable
 
         Private adapter As SystemAccess.SystemAccessAdapter
-        Private host As IViewPanelHost
 
         Public Sub New(ByVal adapter As SystemAccess.SystemAccessAdapter, ByVal elementReference As IElementInstanceReference, ByVal options As Object, ByVal displayMessage As DisplayMessage)
             Me.adapter = adapter
@@ -101,7 +100,6 @@ Namespace ABB.xA.ProcessGraphics
         End Sub
 
         Public Sub SetHost(ByVal host As IViewPanelHost)
-            Me.host = host
         End Sub
 
         Public Sub Resize(ByVal size As Size)
