@@ -370,6 +370,7 @@ Partial Public Class MainWindow
 
 
                 StopApp(True)
+                Return
 
             End If
 
