@@ -227,7 +227,7 @@ Public Class SnapshotWindow
             End If
 
             If (element.Height * _Ratio) > (ScreenHeight - BarHeight) Then
-                _Ratio = ScreenHeight / element.Height
+                _Ratio = (ScreenHeight - BarHeight) / element.Height
             End If
 
 
@@ -544,8 +544,8 @@ Public Class SnapshotWindow
 
 
             FileName = RepPelronoSnapshot & FileName
-            Dim fs As New FileStream(FileName, FileMode.Create)
             encoder.Frames.Add(BitmapFrame.Create(bitmapSource))
+            Dim fs As New FileStream(FileName, FileMode.Create)
             encoder.Save(fs)
             fs.Close()
             fs.Dispose()
