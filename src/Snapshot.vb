@@ -175,19 +175,11 @@ Public Class SnapshotWindow
         canvas.Children.Clear()
         iaspect = objectManager.AspectObjectsOperations.GetAspect(myAspectRef.ObjectId, myAspectRef.AspectId)
         If Not graphicsViewerControl Is Nothing Then
-            Dim disp As System.IDisposable = graphicsViewerControl
-            If Not disp Is Nothing Then
-                disp.Dispose()
-            End If
             graphicsViewerControl.Dispose()
             graphicsViewerControl = Nothing
         End If
 
         If Not systemAccessAdapter Is Nothing Then
-            Dim disp As System.IDisposable = systemAccessAdapter
-            If Not disp Is Nothing Then
-                disp.Dispose()
-            End If
             systemAccessAdapter.Dispose()
             systemAccessAdapter = Nothing
         End If
@@ -497,19 +489,11 @@ Public Class SnapshotWindow
         End If
 
         If Not graphicsViewerControl Is Nothing Then
-            Dim disp As System.IDisposable = graphicsViewerControl
-            If Not disp Is Nothing Then
-                disp.Dispose()
-            End If
             graphicsViewerControl.Dispose()
             graphicsViewerControl = Nothing
         End If
 
         If Not systemAccessAdapter Is Nothing Then
-            Dim disp As System.IDisposable = systemAccessAdapter
-            If Not disp Is Nothing Then
-                disp.Dispose()
-            End If
             systemAccessAdapter.Dispose()
             systemAccessAdapter = Nothing
         End If
