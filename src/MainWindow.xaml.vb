@@ -161,7 +161,6 @@ Partial Public Class MainWindow
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf AssemblyResolve
 
         Dim GotLicense As String = ""
-        Dim IncNum As Integer
 
         ' Without a default system the window closes before any UI is built.
         Try
@@ -291,8 +290,6 @@ Partial Public Class MainWindow
         Dim capture As String = ""
 
         dic.Clear()
-
-        IncNum = 1
 
         For Each word As String In words
 
@@ -725,7 +722,6 @@ Partial Public Class MainWindow
 
     Private Sub BtnFileDecrypt_Click(sender As Object, e As RoutedEventArgs) Handles BtnFileDecrypt.Click
 
-        Dim myFile As String
         Dim myContent As String
 
 
@@ -754,14 +750,12 @@ Partial Public Class MainWindow
         ' Loop through the files and decrypt them
         For Each f As String In filesF
 
-            myFile = f
-
             ' Uses the same password the capture window received to write these files.
-            myContent = myGraphic.Decrypt(myFile, passwordPelronoFileInfo)
+            myContent = myGraphic.Decrypt(f, passwordPelronoFileInfo)
 
             ' GetFiles returns paths prefixed by the info folder, so cutting that prefix leaves
             ' the file name, which the decrypted copy keeps.
-            Dim writer As New StreamWriter(RepPelronoDecrypt & myFile.Substring(RepPelronoInfo.Length), False)
+            Dim writer As New StreamWriter(RepPelronoDecrypt & f.Substring(RepPelronoInfo.Length), False)
             writer.WriteLine(myContent)
             writer.Close()
             writer.Dispose()
