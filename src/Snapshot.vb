@@ -140,12 +140,10 @@ Public Class SnapshotWindow
         End If
         Return True
     End Function
-    Private code As String
     Public Sub GetGraphic(ByVal myObject As Afw.Interop.ABBObjectAutomationInterfaces.ABBObject, ByVal myAspect As Afw.Interop.ABBObjectAutomationInterfaces.ABBAspect, ByVal objectManager As IDisposableObjectManager, ByVal Code As String)
 
         Me.myObject = myObject
         Me.myAspect = myAspect
-        Me.code = Code
         Dim ValueStringFilter As String = String.Empty
         Dim ValueString As String = String.Empty
         Dim indice As Integer
@@ -169,9 +167,7 @@ Public Class SnapshotWindow
             Exit Sub
         End If
 
-        myAspectRef = Nothing
         myAspectRef = New ABB.xA.Core.AspectRef(myAspect.Object.id, myAspect.id)
-        iaspect = Nothing
         canvas.Children.Clear()
         iaspect = objectManager.AspectObjectsOperations.GetAspect(myAspectRef.ObjectId, myAspectRef.AspectId)
         If Not graphicsViewerControl Is Nothing Then
@@ -336,11 +332,6 @@ Public Class SnapshotWindow
                     graphicsViewerControl.MaxHeight = displayHeight
                     graphicsViewerControl.Background = System.Windows.Media.Brushes.LightGray
 
-                    Dim innerIt As System.Collections.IEnumerator = graphicsViewerControl.GetLocalValueEnumerator()
-                    While innerIt.MoveNext
-                        Dim dep As Object = innerIt.Current
-                    End While
-
                     canvas.Children.Clear()
                     canvas.Children.Add(graphicsViewerControl)
 
@@ -416,8 +407,6 @@ Public Class SnapshotWindow
                 Dim package As Package = Package.Open(xpsStream, FileMode.CreateNew, FileAccess.ReadWrite)
                 PackageStore.AddPackage(packageUri, package)
                 Using doc As XpsDocument = New XpsDocument(package, CompressionOption.Maximum, uriString)
-                    Dim gv As GraphicsViewerControl = CType(panel.Children(0), GraphicsViewerControl)
-                    Dim viewContext As Object = gv.Context
                     Dim visual As Visual = PrintToVisual(doc, panel)
                     bitmapSource = CaptureScreenBitmap(visual, displayWidth, displayHeight)
                 End Using
@@ -562,8 +551,6 @@ Public Class SnapshotWindow
     End Sub
     Private Function PrintToVisual(ByVal doc As XpsDocument, ByVal element As UIElement) As Visual
         Try
-
-            Dim visualCount As Integer = canvas.Children.Count
 
             Dim xpsdw As XpsDocumentWriter = XpsDocument.CreateXpsDocumentWriter(doc)
             xpsdw.Write(element)

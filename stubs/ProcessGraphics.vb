@@ -80,21 +80,11 @@ Namespace ABB.xA.ProcessGraphics
         Inherits Controls.Control
         Implements IDisposable
 
-        Private adapter As SystemAccess.SystemAccessAdapter
-
         Public Sub New(ByVal adapter As SystemAccess.SystemAccessAdapter, ByVal elementReference As IElementInstanceReference, ByVal options As Object, ByVal displayMessage As DisplayMessage)
-            Me.adapter = adapter
         End Sub
 
         Public Sub New(ByVal adapter As SystemAccess.SystemAccessAdapter, ByVal elementId As IGenericElementId, ByVal options As Object, ByVal displayMessage As DisplayMessage)
-            Me.adapter = adapter
         End Sub
-
-        Public ReadOnly Property Context As Object
-            Get
-                Return adapter.Context
-            End Get
-        End Property
 
         Public Sub ActionTopOfTabs()
         End Sub
@@ -120,10 +110,7 @@ Namespace ABB.xA.ProcessGraphics.SystemAccess
         Implements IDisposable
 
         Public Sub New(ByVal context As Object, ByVal aspectId As Guid, ByVal mode As OperationalMode, ByVal options As Object)
-            Me.Context = context
         End Sub
-
-        Public ReadOnly Property Context As Object
 
         ''' <summary>
         ''' The stand-in holds no element to refer to.
