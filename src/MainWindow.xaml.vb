@@ -540,7 +540,6 @@ Partial Public Class MainWindow
                 Catch ex As Exception
                 End Try
             Next
-            myAspects = Nothing
         End If
 
 
@@ -651,7 +650,7 @@ Partial Public Class MainWindow
 
             If dicPos.Item(key) < 999999999 Then
                 AspectCategory = key
-                myAspects = mySystem.AspectCategories().AspectCategory(CType(AspectCategory, String)).Aspects
+                myAspects = mySystem.AspectCategories().AspectCategory(AspectCategory).Aspects
 
                 If dic(AspectCategory) = "1-0" Or dic(AspectCategory) = "2-0" Then
                     myAspects.IncludeInheritedAspects(False)

@@ -45,7 +45,6 @@ Public Class Special
 
         elementReference = TryCast(result, IElementInstanceReference)
         graphicsViewerControl = New GraphicsViewerControl(systemAccessAdapter, elementReference, Nothing, displayMessage)
-        result = Nothing
 
     End Sub
 
@@ -60,7 +59,6 @@ Public Class Special
 
         elementID = TryCast(result, IGenericElementId)
         graphicsViewerControl = New GraphicsViewerControl(systemAccessAdapter, elementID, Nothing, displayMessage)
-        result = Nothing
 
     End Sub
 
@@ -410,8 +408,6 @@ Public Class SnapshotWindow
                     Dim visual As Visual = PrintToVisual(doc, panel)
                     bitmapSource = CaptureScreenBitmap(visual, displayWidth, displayHeight)
                 End Using
-                xpsStream.Dispose()
-                xpsStream.Close()
             End Using
         Catch ex As Exception
             bitmapSource = Nothing
@@ -522,7 +518,6 @@ Public Class SnapshotWindow
             encoder.Save(fs)
             fs.Close()
             fs.Dispose()
-            fs = Nothing
         Catch ex As Exception
         End Try
         isDone = True
