@@ -32,7 +32,7 @@ Imports AfwDynamicGraphics
 Imports Afw.Interop.ABBObjectAutomationInterfaces
 
 
-Public Class Special
+Public Class GraphicsViewerControlFactory
 
     Public Sub GetGraphicsViewerControl(ByVal systemAccessAdapter As SystemAccessAdapter, ByRef graphicsViewerControl As GraphicsViewerControl, ByRef elementReference As IElementInstanceReference, ByVal displayMessage As DisplayMessage)
         Dim result As Object
@@ -301,18 +301,14 @@ Public Class SnapshotWindow
             If systemAccessAdapter Is Nothing Then
                 isDone = True
             Else
-                Dim Snap As Snapshot.Special
-
-                Snap = New Snapshot.Special
+                Dim ViewerFactory As New Snapshot.GraphicsViewerControlFactory
 
                 If (myAspect.AspectCategory.Name = "Generic Element PG2") Or (Code = "2-2") Or (Code = "0-2") Or (Code = "2-0") Then
-                    Snap.GetGraphicsViewerControl(systemAccessAdapter, graphicsViewerControl, elementId, AddressOf OnDisplayMessage)
+                    ViewerFactory.GetGraphicsViewerControl(systemAccessAdapter, graphicsViewerControl, elementId, AddressOf OnDisplayMessage)
                 Else
-                    Snap.GetGraphicsViewerControl(systemAccessAdapter, graphicsViewerControl, elementReference, AddressOf OnDisplayMessage)
+                    ViewerFactory.GetGraphicsViewerControl(systemAccessAdapter, graphicsViewerControl, elementReference, AddressOf OnDisplayMessage)
                 End If
 
-
-                Snap = Nothing
             End If
 
             If Not graphicsViewerControl Is Nothing Then
