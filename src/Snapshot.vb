@@ -449,7 +449,7 @@ Public Class SnapshotWindow
         End Try
 
     End Function
-    Public Function DewHost() As Window
+    Public Function HostWindow() As Window
         Return Window.GetWindow(Me)
     End Function
 
