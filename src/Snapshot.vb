@@ -142,12 +142,12 @@ Public Class SnapshotWindow
 
         Me.myObject = myObject
         Me.myAspect = myAspect
-        Dim ValueStringFilter As String = String.Empty
+        Dim PropertyName As String = String.Empty
         Dim ValueString As String = String.Empty
         Dim indice As Integer
-        Dim indiceGraphicItems As Integer
+        Dim indiceProperty As Integer
         Dim indiceView As Integer
-        Dim PropertyFilter As Boolean
+        Dim ItemHeaderWritten As Boolean
         Dim FileName As String = myObject.Name + "_" + myAspect.Name + "_" + myObject.id.ToString + "_" + myAspect.id.ToString + ".txt"
         FileName = FileName.Replace("/", "_")
         FileName = FileName.Replace("\", "_")
@@ -268,22 +268,22 @@ Public Class SnapshotWindow
                 indice = 0
 
                 While indice < element.GraphicItems.Count
-                    indiceGraphicItems = 0
+                    indiceProperty = 0
 
-                    PropertyFilter = False
-                    While indiceGraphicItems < CType(element.GraphicItems(indice), DynamicPropertiesItem).Properties.Count
-                        ValueStringFilter = CType(element.GraphicItems(indice), DynamicPropertiesItem).Properties.Item(indiceGraphicItems).Name
-                        If PropertyFilter = False Then
+                    ItemHeaderWritten = False
+                    While indiceProperty < CType(element.GraphicItems(indice), DynamicPropertiesItem).Properties.Count
+                        PropertyName = CType(element.GraphicItems(indice), DynamicPropertiesItem).Properties.Item(indiceProperty).Name
+                        If ItemHeaderWritten = False Then
                             ValueString = ValueString + Environment.NewLine
-                            PropertyFilter = True
+                            ItemHeaderWritten = True
                             ValueString = ValueString + CType(element.GraphicItems(indice), DynamicPropertiesItem).Name + ".AspectType=" + CType(element.GraphicItems(indice), DynamicPropertiesItem).TypeName + Environment.NewLine
                         End If
 
                         Try
-                            ValueString = ValueString + CType(element.GraphicItems(indice), DynamicPropertiesItem).Name + "." + ValueStringFilter + "=" + CType(element.GraphicItems(indice), DynamicPropertiesItem).Properties.Item(indiceGraphicItems).Value.GetPresentation(True, True, False, True) + Environment.NewLine
+                            ValueString = ValueString + CType(element.GraphicItems(indice), DynamicPropertiesItem).Name + "." + PropertyName + "=" + CType(element.GraphicItems(indice), DynamicPropertiesItem).Properties.Item(indiceProperty).Value.GetPresentation(True, True, False, True) + Environment.NewLine
                         Catch ex As Exception
                         End Try
-                        indiceGraphicItems = indiceGraphicItems + 1
+                        indiceProperty = indiceProperty + 1
                     End While
                     indice = indice + 1
                 End While
